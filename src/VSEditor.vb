@@ -775,7 +775,7 @@ LineDone:
         'ignore prefix of "/*"
         If Left(PrefixString, 2) = "/*" Or Left(PrefixString, 1) = "*" Then
             If DocumentLine.Length > 2 And (Left(DocumentLine, 2) = "/*" Or Left(DocumentLine, 2) = "*/") _
-             Or DocumentLine.Length > 1 And Left(DocumentLine, 1) = "*" Then
+             Or DocumentLine.Length > 1 And Left(DocumentLine, 1) = "*" And Left(DocumentLine, 2) <> "*/" Then
                 Return True
             Else
                 Return False
@@ -926,10 +926,8 @@ LineDone:
             'Select and display the Current Line
             sel.SelectLine()
             outputPane.OutputString(sel.Text)
-            ' Moving to the start of the next line lists each matching line once, even when it
-            ' holds several matches.
-            sel.LineDown(False, 1)
-            sel.StartOfLine(vsStartOfLineOptions.vsStartOfLineOptionsFirstColumn, False)
+            ' SelectLine leaves the active point at the start of the next line, where the next find
+            ' begins, so each matching line is listed once, even when it holds several matches.
             findResult = DTE.Find.Execute()
         End While
         'Put the Selection Back Where It Started, and Activate the Window
@@ -960,8 +958,8 @@ LineDone:
         'NOTE: In VB.NET, ".EndPoint.Line" and ".ActivePoint.Line" both can translate to ".Line", potentially causing
         'problems.  Therefore, Dim statements for Integer, Boolean, etc. to keep these straight are very important.
         Dim EndOfDocLine As Integer = sel.Parent.EndPoint.Line
-        ' The loop below ends only when the caret is on the last line and the status bar text
-        ' contains "Passed".
+        ' The loop below ends once the last line has been searched; the find leaves the
+        ' selection on the line it searched.
         Dim Finished As Boolean = False
 
         'While we Are not yet at the End of the Document and We Are not Finished...
@@ -973,7 +971,7 @@ LineDone:
             If DTE.Find.Execute() = vsFindResult.vsFindResultNotFound Then
                 outputPane.OutputString(sel.Text)
             End If
-            Finished = (InStr(DTE.StatusBar.Text, "Passed") <> 0)
+            Finished = (sel.TopPoint.Line = EndOfDocLine)
             ' SelectLine leaves the active point on the next line; CharLeft steps back to the end
             ' of the current line so LineDown does not skip a line.
             sel.CharLeft(False, 1)

@@ -220,14 +220,14 @@ Namespace EnvDTE
     Public Class CodeElements
         Inherits List(Of CodeElement)
 
-        Public Overloads ReadOnly Property Item(ByVal index As Object) As CodeElement
+        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As CodeElement
             Get
                 If TypeOf index Is String Then
                     Dim e As CodeElement = Find(Function(x) x.Name = CStr(index))
                     If e Is Nothing Then Throw New ArgumentException("No code element named " & CStr(index))
                     Return e
                 End If
-                Return Me(CInt(index) - 1)
+                Return MyBase.Item(CInt(index) - 1)
             End Get
         End Property
     End Class

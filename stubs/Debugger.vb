@@ -230,9 +230,9 @@ Namespace EnvDTE
     Public Class Expressions
         Inherits List(Of Expression)
 
-        Public Overloads ReadOnly Property Item(ByVal index As Integer) As Expression
+        Default Public Shadows ReadOnly Property Item(ByVal index As Integer) As Expression
             Get
-                Return Me(index - 1)
+                Return MyBase.Item(index - 1)
             End Get
         End Property
     End Class

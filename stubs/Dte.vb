@@ -137,7 +137,7 @@ Namespace EnvDTE
             m_Windows.Add(New Window(Me, Constants.vsWindowKindOutput, "Output", New OutputWindow()))
             m_Windows.Add(New Window(Me, Constants.vsWindowKindMacroExplorer, "Macro Explorer", New UIHierarchy(If(macrosIDE, Me).Solution)))
             m_Windows.Add(New Window(Me, Constants.vsWindowKindFind, "Find", m_Find))
-            m_ActiveWindow = m_Windows(0)
+            m_ActiveWindow = m_Windows.First()
             MainWindow = New Window(Me, "Main", If(macrosIDE Is Nothing, "Macros IDE", "Stand-in IDE"), Nothing)
         End Sub
 
@@ -273,7 +273,7 @@ Namespace EnvDTE
 
         Friend Sub Closed(ByVal doc As Document)
             m_Documents.Remove(doc)
-            If m_ActiveWindow Is doc.ActiveWindow Then m_ActiveWindow = If(ActiveDocument Is Nothing, m_Windows(0), ActiveDocument.ActiveWindow)
+            If m_ActiveWindow Is doc.ActiveWindow Then m_ActiveWindow = If(ActiveDocument Is Nothing, m_Windows.First(), ActiveDocument.ActiveWindow)
         End Sub
 
         ''' <summary>The few IDE commands that a user or a macro here needs; any other name is an error.</summary>
@@ -283,9 +283,9 @@ Namespace EnvDTE
             Select Case CommandName.Trim().ToLower()
                 Case "edit.find"
                     m_Windows.Item(Constants.vsWindowKindFind).Visible = True
-                    If sel IsNot Nothing AndAlso Not sel.IsEmpty Then
+                    If sel IsNot Nothing AndAlso Not sel.IsEmpty AndAlso Not sel.Text.Contains(vbLf) Then
                         m_Find.FindWhat = sel.Text
-                    ElseIf sel IsNot Nothing Then
+                    ElseIf sel IsNot Nothing AndAlso sel.IsEmpty Then
                         Dim ep As EditPoint = sel.ActivePoint.CreateEditPoint()
                         Dim word As String = Text.RegularExpressions.Regex.Match(ep.Doc.LineText(ep.Line).Substring(ep.LineCharOffset - 1), "^\w*").Value
                         If word <> "" Then m_Find.FindWhat = word
@@ -387,10 +387,10 @@ Namespace EnvDTE
     Public Class Windows
         Inherits List(Of Window)
 
-        Public Overloads ReadOnly Property Item(ByVal index As Object) As Window
+        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As Window
             Get
                 If TypeOf index Is String Then Return Find(Function(w) w.Kind = CStr(index) OrElse w.Caption = CStr(index))
-                Return Me(CInt(index) - 1)
+                Return MyBase.Item(CInt(index) - 1)
             End Get
         End Property
     End Class
@@ -678,7 +678,7 @@ Namespace EnvDTE
         Public Function Execute() As vsFindResult
             Dim sel As TextSelection = m_DTE.ActiveDocument.Selection
             Dim doc As TextDocument = sel.Parent
-            Dim inSelection As Boolean = Target = vsFindTarget.vsFindTargetCurrentDocumentSelection AndAlso Not sel.IsEmpty
+            Dim inSelection As Boolean = Target = vsFindTarget.vsFindTargetCurrentDocumentSelection
             Dim a As Integer = If(inSelection, sel.TopPoint.Pos, 0), b As Integer = If(inSelection, sel.BottomPoint.Pos, doc.Text.Length)
             Dim from As Integer = sel.ActivePoint.Pos
             Dim hits As New List(Of Integer)

@@ -37,10 +37,10 @@ Namespace EnvDTE
     Public Class Projects
         Inherits List(Of Project)
 
-        Public Overloads ReadOnly Property Item(ByVal index As Object) As Project
+        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As Project
             Get
                 If TypeOf index Is String Then Return Find(Function(p) p.Name = CStr(index))
-                Return Me(CInt(index) - 1)
+                Return MyBase.Item(CInt(index) - 1)
             End Get
         End Property
     End Class
@@ -84,14 +84,14 @@ Namespace EnvDTE
     Public Class ProjectItems
         Inherits List(Of ProjectItem)
 
-        Public Overloads ReadOnly Property Item(ByVal index As Object) As ProjectItem
+        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As ProjectItem
             Get
                 If TypeOf index Is String Then
                     Dim pi As ProjectItem = Find(Function(p) p.Name = CStr(index))
                     If pi Is Nothing Then Throw New ArgumentException("No project item named " & CStr(index))
                     Return pi
                 End If
-                Return Me(CInt(index) - 1)
+                Return MyBase.Item(CInt(index) - 1)
             End Get
         End Property
     End Class

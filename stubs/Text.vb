@@ -110,7 +110,7 @@ Namespace EnvDTE
                     m_Points.Remove(w)
                 ElseIf p.Pos >= b AndAlso (p.Pos > a OrElse newText.Length > 0) Then
                     p.Pos += delta
-                ElseIf p.Pos > a Then
+                ElseIf p.Pos > a AndAlso newText.Length <> b - a Then
                     p.Pos = a
                 End If
             Next
@@ -380,7 +380,7 @@ Namespace EnvDTE
 
         Public Sub NewLine(Optional ByVal Count As Integer = 1)
             Dim line As String = m_Doc.LineText(m_Active.Line)
-            Insert(vbLf & line.Substring(0, line.Length - line.TrimStart(" "c, vbTab(0)).Length))
+            Insert(vbLf & line.Substring(0, Math.Min(m_Active.LineCharOffset - 1, line.Length - line.TrimStart(" "c, vbTab(0)).Length)))
         End Sub
 
         Public Sub SelectAll()
@@ -471,7 +471,8 @@ Namespace EnvDTE
         ''' <summary>Re-indents the selected lines by their VB block depth, 4 blanks a level.</summary>
         Public Sub SmartFormat()
             Dim depth As Integer = 0
-            For line As Integer = 1 To BottomPoint.Line
+            Dim last As Integer = BottomPoint.Line - If(BottomPoint.LineCharOffset = 1 AndAlso BottomPoint.Line > TopPoint.Line, 1, 0)
+            For line As Integer = 1 To last
                 Dim s As String = m_Doc.LineText(line).Trim()
                 Dim move As Integer() = FileCodeModel.BlockMove(s, If(line < m_Doc.LineCount, m_Doc.LineText(line + 1), ""))
                 Dim own As Integer = Math.Max(0, depth + move(0))
