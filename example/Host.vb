@@ -18,11 +18,13 @@ Public Class Host
                 folders.Add(args(i))
             End If
         Next
-        Dim samples As New EnvDTE.Project(macros, SourceFolder(), True, "Samples")
-        For Each name As AssemblyName In GetType(Samples._Startup).Assembly.GetReferencedAssemblies()
-            samples.References.Add(Assembly.Load(name).Location)
+        macros.Projects.Add(New EnvDTE.Project(macros, SourceFolder(), True, "Samples"))
+        ' Each macro project has the references that Samples.dll has.
+        For Each project As EnvDTE.Project In macros.Projects
+            For Each name As AssemblyName In GetType(Samples._Startup).Assembly.GetReferencedAssemblies()
+                project.References.Add(Assembly.Load(name).Location)
+            Next
         Next
-        macros.Projects.Add(samples)
         DTE = New EnvDTE._DTE(New EnvDTE.Solution(folders(0)), New EnvDTE._DTE(macros), debuggee)
         For Each file As String In folders.Skip(1)
             DTE.ExecuteCommand("File.OpenFile", file)

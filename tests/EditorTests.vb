@@ -2,10 +2,6 @@ Imports System.IO
 Imports Xunit
 
 Public Class EditorTests
-    Private Shared Function Lines(ByVal ParamArray l As String()) As String
-        Return String.Join(vbLf, l) & vbLf
-    End Function
-
     Private Shared Function Pane(ByVal ide As Ide) As EnvDTE.TextPane
         Return CType(ide.Host.DTE.ActiveWindow.Object, EnvDTE.TextWindow).ActivePane
     End Function

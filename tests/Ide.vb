@@ -87,3 +87,10 @@ Public Class Ide
         Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Controls(x)))
     End Function
 End Class
+
+Public Module TestText
+    ''' <summary>The lines, each ended by a line feed.</summary>
+    Public Function Lines(ByVal ParamArray l As String()) As String
+        Return String.Join(vbLf, l) & vbLf
+    End Function
+End Module
