@@ -1,7 +1,7 @@
 Module Hello
     Sub Main()
         Dim name As String = "world"
-        Console.WriteLine("Hello, " & name)
+        Console.WriteLine("Hello, " & name & Twice(21))
     End Sub
 
     Function Twice(ByVal n As Integer) As Integer
