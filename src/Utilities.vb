@@ -115,7 +115,7 @@ Public Module Utilities
             Dim prjcomp As VSLangProj.VSProject
             If res = System.Windows.Forms.DialogResult.OK Then
                 Dim wrapperfile As String
-                wrapperfile = Right(ofd.FileName, Len(ofd.FileName) - Len(Environment.CurrentDirectory) - 1)
+                wrapperfile = System.IO.Path.GetFileName(ofd.FileName)
                 ' Cuts at the first dot, so "a.b.tlb" gives "a" and the wrapper is named "a.dll".
                 wrapperfile = Left(wrapperfile, InStr(wrapperfile, ".", CompareMethod.Text) - 1)
                 wrapperfile = wrapperfile + ".dll"

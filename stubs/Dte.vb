@@ -153,9 +153,10 @@ Namespace EnvDTE
             End Get
         End Property
 
-        ''' <summary>Where the IDE's program would be; its folder holds PublicAssemblies.</summary>
+        ''' <summary>Where the IDE's program would be: beside the host; its folder holds PublicAssemblies.</summary>
         Public ReadOnly Property FullName() As String
             Get
+                Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PublicAssemblies"))
                 Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "devenv.exe")
             End Get
         End Property

@@ -43,7 +43,7 @@ Public Class Ide
     End Property
 
     ''' <summary>Runs a Command Window line as the host does, answering each dialog in turn: "[Button]" presses
-    ''' that button, other text is typed into the dialog's box and accepted. Returns what was printed, with
+    ''' that button, other text is typed into the dialog's text or file name box and accepted. Returns what was printed, with
     ''' a "[dialog] caption: message" line for each dialog.</summary>
     Public Function Run(ByVal line As String, ParamArray answers As String()) As String
         Dim out As New StringWriter(), old As TextWriter = Console.Out
@@ -65,7 +65,7 @@ Public Class Ide
                             If answer.StartsWith("[") Then
                                 CType(all.First(Function(c) TypeOf c Is Button AndAlso c.Text.Replace("&", "") = answer.Trim("["c, "]"c)), Button).PerformClick()
                             Else
-                                all.OfType(Of TextBox)().First().Text = answer
+                                all.First(Function(c) TypeOf c Is TextBox OrElse TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown).Text = answer
                                 CType(f.AcceptButton, Button).PerformClick()
                             End If
                         End Sub
