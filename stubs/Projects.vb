@@ -139,7 +139,7 @@ Namespace EnvDTE
             End Get
         End Property
 
-        Public ReadOnly Property ContainingProject() As Project
+        Friend ReadOnly Property ContainingProject() As Project
             Get
                 Return m_Project
             End Get

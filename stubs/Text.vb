@@ -129,12 +129,6 @@ Namespace EnvDTE
             doc.Track(Me)
         End Sub
 
-        Public ReadOnly Property Parent() As TextDocument
-            Get
-                Return Doc
-            End Get
-        End Property
-
         Public ReadOnly Property Line() As Integer
             Get
                 Return Doc.LineOf(Pos)
@@ -408,11 +402,6 @@ Namespace EnvDTE
 
         Public Sub LineDown(Optional ByVal Extend As Boolean = False, Optional ByVal Count As Integer = 1)
             m_Active.LineDown(Count)
-            Moved(Extend)
-        End Sub
-
-        Public Sub LineUp(Optional ByVal Extend As Boolean = False, Optional ByVal Count As Integer = 1)
-            m_Active.LineUp(Count)
             Moved(Extend)
         End Sub
 
