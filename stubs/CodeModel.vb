@@ -113,8 +113,7 @@ Namespace EnvDTE
             e.Access = If(mods.Contains("private"), vsCMAccess.vsCMAccessPrivate, If(mods.Contains("protected friend"), vsCMAccess.vsCMAccessProjectOrProtected,
                        If(mods.Contains("protected"), vsCMAccess.vsCMAccessProtected, If(mods.Contains("friend") OrElse (e.IsCodeType AndAlso Not mods.Contains("public")), vsCMAccess.vsCMAccessProject, vsCMAccess.vsCMAccessPublic))))
             e.m_WithAttributes = New TextPoint(m_Doc, m_Doc.LineStart(first))
-            Dim headerLine As Integer = m_Doc.LineOf(offs(Math.Min(m.Groups("mods").Index, offs.Count - 1)))
-            If m.Groups("mods").Length = 0 Then headerLine = m_Doc.LineOf(offs(m.Groups("kw").Index))
+            Dim headerLine As Integer = m_Doc.LineOf(offs(If(m.Groups("mods").Length > 0, m.Groups("mods").Index, m.Groups("kw").Index)))
             e.m_Header = New TextPoint(m_Doc, m_Doc.LineStart(headerLine))
             e.m_HeaderEnd = New TextPoint(m_Doc, m_Doc.LineEnd(offs(offs.Count - 1)))
             e.m_Body = New TextPoint(m_Doc, m_Doc.LineStart(after))

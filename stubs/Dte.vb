@@ -61,18 +61,21 @@ Namespace EnvDTE
 
         Friend Shared Sub Write(ByVal pane As String, ByVal text As String)
             SyncLock GetType(Echo)
-                For Each part As String In text.Replace(vbCrLf, vbLf).Split(ChrW(10)).Select(Function(p, i) If(i > 0, vbLf, "") & p)
-                    If part.StartsWith(vbLf) Then
-                        If s_Open Is Nothing Then Console.Out.Write("[" & pane & "] ")
-                        Console.Out.WriteLine()
-                        s_Open = Nothing
-                        part = part.Substring(1)
+                Dim parts As String() = text.Replace(vbCrLf, vbLf).Split(ChrW(10))
+                For i As Integer = 0 To parts.Length - 1
+                    If i > 0 OrElse parts(i) <> "" Then
+                        If s_Open <> pane Then
+                            EndLine()
+                            Console.Out.Write("[" & pane & "] ")
+                            s_Open = pane
+                        End If
+                        If i > 0 Then EndLine()
                     End If
-                    If part = "" Then Continue For
-                    If s_Open IsNot Nothing AndAlso s_Open <> pane Then EndLine()
-                    If s_Open Is Nothing Then Console.Out.Write("[" & pane & "] ")
-                    Console.Out.Write(part)
-                    s_Open = pane
+                    If parts(i) <> "" Then
+                        If s_Open <> pane Then Console.Out.Write("[" & pane & "] ")
+                        Console.Out.Write(parts(i))
+                        s_Open = pane
+                    End If
                 Next
             End SyncLock
         End Sub
