@@ -63,21 +63,24 @@ Namespace EnvDTE
             SyncLock GetType(Echo)
                 Dim parts As String() = text.Replace(vbCrLf, vbLf).Split(ChrW(10))
                 For i As Integer = 0 To parts.Length - 1
-                    If i > 0 OrElse parts(i) <> "" Then
-                        If s_Open <> pane Then
-                            EndLine()
-                            Console.Out.Write("[" & pane & "] ")
-                            s_Open = pane
-                        End If
-                        If i > 0 Then EndLine()
+                    If i > 0 Then
+                        StartLine(pane)
+                        EndLine()
                     End If
                     If parts(i) <> "" Then
-                        If s_Open <> pane Then Console.Out.Write("[" & pane & "] ")
+                        StartLine(pane)
                         Console.Out.Write(parts(i))
-                        s_Open = pane
                     End If
                 Next
             End SyncLock
+        End Sub
+
+        ''' <summary>Goes on with this pane's open line, else ends another pane's and starts one.</summary>
+        Private Shared Sub StartLine(ByVal pane As String)
+            If s_Open = pane Then Return
+            EndLine()
+            Console.Out.Write("[" & pane & "] ")
+            s_Open = pane
         End Sub
 
         Friend Shared Sub EndLine()
