@@ -217,18 +217,13 @@ Namespace EnvDTE
 
     ''' <summary>Code model elements: 1-based, and also found by name.</summary>
     Public Class CodeElements
-        Inherits List(Of CodeElement)
+        Inherits OneBased(Of CodeElement)
 
-        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As CodeElement
-            Get
-                If TypeOf index Is String Then
-                    Dim e As CodeElement = Find(Function(x) x.Name = CStr(index))
-                    If e Is Nothing Then Throw New ArgumentException("No code element named " & CStr(index))
-                    Return e
-                End If
-                Return MyBase.Item(CInt(index) - 1)
-            End Get
-        End Property
+        Protected Overrides Function Named(ByVal name As String) As CodeElement
+            Dim e As CodeElement = Find(Function(x) x.Name = name)
+            If e Is Nothing Then Throw New ArgumentException("No code element named " & name)
+            Return e
+        End Function
     End Class
 
     Public Class CodeTypeRef

@@ -392,14 +392,25 @@ Namespace EnvDTE
     End Class
 
     Public Class Windows
-        Inherits List(Of Window)
+        Inherits OneBased(Of Window)
 
-        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As Window
+        Protected Overrides Function Named(ByVal name As String) As Window
+            Return Find(Function(w) w.Kind = name OrElse w.Caption = name)
+        End Function
+    End Class
+
+    ''' <summary>The IDE's collections: Item takes a 1-based index or a name.</summary>
+    Public MustInherit Class OneBased(Of T)
+        Inherits List(Of T)
+
+        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As T
             Get
-                If TypeOf index Is String Then Return Find(Function(w) w.Kind = CStr(index) OrElse w.Caption = CStr(index))
+                If TypeOf index Is String Then Return Named(CStr(index))
                 Return MyBase.Item(CInt(index) - 1)
             End Get
         End Property
+
+        Protected MustOverride Function Named(ByVal name As String) As T
     End Class
 
     Public Class Documents

@@ -35,14 +35,11 @@ Namespace EnvDTE
     End Class
 
     Public Class Projects
-        Inherits List(Of Project)
+        Inherits OneBased(Of Project)
 
-        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As Project
-            Get
-                If TypeOf index Is String Then Return Find(Function(p) p.Name = CStr(index))
-                Return MyBase.Item(CInt(index) - 1)
-            End Get
-        End Property
+        Protected Overrides Function Named(ByVal name As String) As Project
+            Return Find(Function(p) p.Name = name)
+        End Function
     End Class
 
     ''' <summary>A project read from a folder: its files are the items, sub-folders items with items of their own.
@@ -82,18 +79,13 @@ Namespace EnvDTE
     End Class
 
     Public Class ProjectItems
-        Inherits List(Of ProjectItem)
+        Inherits OneBased(Of ProjectItem)
 
-        Default Public Shadows ReadOnly Property Item(ByVal index As Object) As ProjectItem
-            Get
-                If TypeOf index Is String Then
-                    Dim pi As ProjectItem = Find(Function(p) p.Name = CStr(index))
-                    If pi Is Nothing Then Throw New ArgumentException("No project item named " & CStr(index))
-                    Return pi
-                End If
-                Return MyBase.Item(CInt(index) - 1)
-            End Get
-        End Property
+        Protected Overrides Function Named(ByVal name As String) As ProjectItem
+            Dim pi As ProjectItem = Find(Function(p) p.Name = name)
+            If pi Is Nothing Then Throw New ArgumentException("No project item named " & name)
+            Return pi
+        End Function
     End Class
 
     Public Class ProjectItem
