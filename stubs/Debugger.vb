@@ -100,12 +100,14 @@ Namespace EnvDTE
             Get
                 Dim all As New Processes()
                 For Each p As Diagnostics.Process In Diagnostics.Process.GetProcesses()
-                    Dim exe As String = p.ProcessName
+                    ' A process that has exited has no name left, and is left out.
+                    Dim exe As String = Nothing
                     Try
+                        exe = p.ProcessName
                         exe = p.MainModule.FileName
                     Catch
                     End Try
-                    all.Add(New Process(Me, p.Id, exe))
+                    If exe IsNot Nothing Then all.Add(New Process(Me, p.Id, exe))
                 Next
                 Return all
             End Get
@@ -136,7 +138,7 @@ Namespace EnvDTE
         End Sub
 
         Private Function AtBreakpoint(ByVal s As [Stop]) As dbgEventReason
-            Dim hit As List(Of Breakpoint) = Breakpoints.Where(Function(b) b.Name = s.FunctionName AndAlso b.Enabled AndAlso b.Bound.Enabled).Select(Function(b) b.Bound).ToList()
+            Dim hit As List(Of Breakpoint) = Breakpoints.Where(Function(b) String.Equals(b.Name, s.FunctionName, StringComparison.OrdinalIgnoreCase) AndAlso b.Enabled AndAlso b.Bound.Enabled).Select(Function(b) b.Bound).ToList()
             If hit.Count = 0 Then Return dbgEventReason.dbgEventReasonNone
             _BreakpointLastHit = hit(0)
             AllBreakpointsLastHit.Clear()
@@ -170,7 +172,7 @@ Namespace EnvDTE
 
         ''' <summary>A local of the current stop, with its data members; invalid when unknown or not in break mode.</summary>
         Public Function GetExpression(ByVal ExpressionText As String, Optional ByVal UseAutoExpandRules As Boolean = False, Optional ByVal Timeout As Integer = -1) As Expression
-            Dim found As Expression = If(CurrentStop Is Nothing, Nothing, CurrentStop.Locals.FirstOrDefault(Function(e) e.Name = ExpressionText))
+            Dim found As Expression = If(CurrentStop Is Nothing, Nothing, CurrentStop.Locals.FirstOrDefault(Function(e) String.Equals(e.Name, ExpressionText, StringComparison.OrdinalIgnoreCase)))
             Return If(found, New Expression() With {.Name = ExpressionText, .Value = "error: '" & ExpressionText & "' is not declared", .IsValidValue = False})
         End Function
     End Class

@@ -299,6 +299,8 @@ Namespace EnvDTE
                     End If
                 Case "edit.goto"
                     sel.GotoLine(CInt(CommandArgs))
+                Case "edit.lineend"
+                    sel.EndOfLine()
                 Case "edit.linedownextend"
                     sel.LineDown(True)
                 Case "edit.charrightextend"
@@ -315,6 +317,8 @@ Namespace EnvDTE
                     Next
                 Case "debug.start"
                     m_Debugger.Go(False)
+                Case "debug.breakatfunction"
+                    m_Debugger.Breakpoints.Add(CommandArgs)
                 Case Else
                     Throw New ArgumentException("Command """ & CommandName & """ is not valid.")
             End Select

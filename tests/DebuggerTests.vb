@@ -14,7 +14,7 @@ Public Class DebuggerTests
         Assert.Contains("[Debugger] No breakpoints are set", ide.Run("Macros.Samples.VSDebugger.ListAllBreakpoints"))
         Assert.Contains("[Debugger] No breakpoint was hit", ide.Run("Macros.Samples.VSDebugger.BreakpointLastHit"))
         ide.Run("Macros.Samples.VSDebugger.AddBreakpointToMain")
-        ide.Host.DTE.Debugger.Breakpoints.Add("Twice")
+        ide.Run("Debug.BreakAtFunction Twice")
         Assert.Contains("[Debugger] main" & vbLf & "[Debugger] Twice", ide.Run("Macros.Samples.VSDebugger.ListAllBreakpoints").Replace(vbCrLf, vbLf))
         Assert.Contains(": Hit tagged breakpoint", ide.Run("Macros.Samples.VSDebugger.RunToNextBreakpoint", "[OK]"))
         Assert.Contains("[Debugger] main", ide.Run("Macros.Samples.VSDebugger.BreakpointLastHit"))
@@ -34,7 +34,7 @@ Public Class DebuggerTests
         Assert.Contains("[Command Window] n = 21", ide.Run("Macros.Samples.VSDebugger.DumpExpression n"))
         ide.Run("Edit.GoTo 5")
         ide.Run("Macros.Samples.VSDebugger.RunToLine")
-        Assert.Contains("[Command Window] name = ""world""", ide.Run("Macros.Samples.VSDebugger.DumpExpression name"))
+        Assert.Contains("[Command Window] Name = ""world""", ide.Run("Macros.Samples.VSDebugger.DumpExpression Name"))
         ide.Run("Macros.Samples.VSDebugger.RunToLine")
         Assert.Equal(EnvDTE.dbgDebugMode.dbgDesignMode, ide.Host.DTE.Debugger.CurrentMode)
     End Sub
@@ -45,7 +45,7 @@ Public Class DebuggerTests
         Assert.Contains("[Command Window] No program is currently being debugged.", ide.Run("Macros.Samples.VSDebugger.DumpStacks"))
         ide.Run("Macros.Samples.VSDebugger.RunToLine 8")
         Assert.Contains(Lines("[Command Window] Current Program: Hello.exe", "[Command Window] " & vbTab & "Thread ( 1 ) Main Thread",
-            "[Command Window] " & vbTab & vbTab & "Hello.exe: Twice(Integer n=21)", "[Command Window] " & vbTab & vbTab & "Hello.exe: main()",
+            "[Command Window] " & vbTab & vbTab & "Hello.exe: Twice(Integer n=21)", "[Command Window] " & vbTab & vbTab & "Hello.exe: Main()",
             "[Command Window] " & vbTab & "Thread ( 2 ) Finalizer") & "[status]", ide.Run("Macros.Samples.VSDebugger.DumpStacks").Replace(vbCrLf, vbLf))
     End Sub
 

@@ -47,15 +47,15 @@ Public Class EditorTests
 
     <Fact>
     Public Sub CommentRegionAndNewCommentLineUseTheLanguagesComment()
-        Dim ide As New Ide("A.vb", Lines("Sub A()", "    x = 1", "    y = 2", "End Sub"))
+        Dim ide As New Ide("A.cs", Lines("void A() {", "    x = 1;", "    y = 2;", "    // y", "}"))
         ide.Sel.MoveToLineAndOffset(2, 1)
         ide.Sel.MoveToLineAndOffset(4, 1, True)
         ide.Run("Macros.Samples.VSEditor.CommentRegion")
-        Assert.Equal(Lines("Sub A()", "'    x = 1", "'    y = 2", "End Sub"), ide.Text)
-        ide.Run("Edit.GoTo 3")
-        ide.Sel.EndOfLine()
+        Assert.Equal(Lines("void A() {", "//    x = 1;", "//    y = 2;", "    // y", "}"), ide.Text)
+        ide.Run("Edit.GoTo 4")
+        ide.Run("Edit.LineEnd")
         ide.Run("Macros.Samples.VSEditor.NewCommentLine")
-        Assert.Equal(Lines("Sub A()", "'    x = 1", "'    y = 2", "' ", "End Sub"), ide.Text)
+        Assert.Equal(Lines("void A() {", "//    x = 1;", "//    y = 2;", "    // y", "    // ", "}"), ide.Text)
     End Sub
 
     <Fact>
