@@ -67,10 +67,9 @@ Namespace EnvDTE
                         Dim t As String = StripComment(m_Doc.LineText(line))
                         Dim more As Boolean = t.TrimEnd().EndsWith(" _") OrElse t.Trim() = "_"
                         If more Then t = t.Substring(0, t.LastIndexOf("_"c))
-                        For i As Integer = 0 To t.Length - 1
-                            code &= t(i)
-                            offs.Add(m_Doc.LineStart(line) + i)
-                        Next
+                        Dim start As Integer = m_Doc.LineStart(line)
+                        code &= t
+                        offs.AddRange(Enumerable.Range(start, t.Length))
                         line += 1
                         If Not more OrElse line > m_Doc.LineCount Then Exit Do
                     Loop
@@ -125,12 +124,12 @@ Namespace EnvDTE
                     AddParameters(e, code, offs, i + 1, Close(code, i))
                 End If
                 Dim isBlock As Boolean = Not mods.Contains("mustoverride") AndAlso (inner Is Nothing OrElse inner.Kind <> vsCMElement.vsCMElementInterface)
-                If isBlock AndAlso e.Kind = vsCMElement.vsCMElementProperty AndAlso Not mods.Contains("readonly") AndAlso Not mods.Contains("writeonly") Then
+                If isBlock AndAlso e.Kind = vsCMElement.vsCMElementProperty Then
                     Dim n As Integer = after
                     While n < m_Doc.LineCount AndAlso m_Doc.LineText(n).Trim() = ""
                         n += 1
                     End While
-                    isBlock = n <= m_Doc.LineCount AndAlso Accessor.IsMatch(m_Doc.LineText(n).Trim())
+                    isBlock = Not IsAutoProperty(kw, mods, If(n <= m_Doc.LineCount, m_Doc.LineText(n), ""))
                 End If
                 If Not isBlock Then
                     e.m_End = e.m_HeaderEnd
@@ -140,12 +139,17 @@ Namespace EnvDTE
             Return e
         End Function
 
+        ''' <summary>Follows one character of code: in or out of a string, in or out of brackets.</summary>
+        Private Shared Sub Track(ByVal c As Char, ByRef depth As Integer, ByRef quoted As Boolean)
+            If c = """"c Then quoted = Not quoted
+            If Not quoted AndAlso (c = "("c OrElse c = "{"c) Then depth += 1
+            If Not quoted AndAlso (c = ")"c OrElse c = "}"c) Then depth -= 1
+        End Sub
+
         Private Function Close(ByVal code As String, ByVal open As Integer) As Integer
             Dim depth As Integer = 0, quoted As Boolean = False
             For i As Integer = open To code.Length - 1
-                If code(i) = """"c Then quoted = Not quoted
-                If Not quoted AndAlso (code(i) = "("c OrElse code(i) = "{"c) Then depth += 1
-                If Not quoted AndAlso (code(i) = ")"c OrElse code(i) = "}"c) Then depth -= 1
+                Track(code(i), depth, quoted)
                 If depth = 0 Then Return i
             Next
             Return code.Length
@@ -155,9 +159,7 @@ Namespace EnvDTE
             Dim start As Integer = a, depth As Integer = 0, quoted As Boolean = False
             For i As Integer = a To b
                 Dim c As Char = If(i < b, code(i), ","c)
-                If c = """"c Then quoted = Not quoted
-                If Not quoted AndAlso (c = "("c OrElse c = "{"c) Then depth += 1
-                If Not quoted AndAlso (c = ")"c OrElse c = "}"c) Then depth -= 1
+                Track(c, depth, quoted)
                 If c = ","c AndAlso depth = 0 AndAlso Not quoted Then
                     Dim text As String = code.Substring(start, i - start)
                     If text.Trim() <> "" Then
@@ -195,12 +197,16 @@ Namespace EnvDTE
             Dim m As Match = Decl.Match(s)
             If m.Success Then
                 Dim mods As String = m.Groups("mods").Value.ToLower()
-                If mods.Contains("mustoverride") Then Return {0, 0}
-                If m.Groups("kw").Value.ToLower() = "property" AndAlso Not mods.Contains("readonly") AndAlso Not mods.Contains("writeonly") AndAlso Not Accessor.IsMatch(nextLine.Trim()) Then Return {0, 0}
+                If mods.Contains("mustoverride") OrElse IsAutoProperty(m.Groups("kw").Value, mods, nextLine) Then Return {0, 0}
                 Return {0, 1}
             End If
             If Opener.IsMatch(s) OrElse Accessor.IsMatch(s) AndAlso Not s.Contains("=") Then Return {0, 1}
             Return {0, 0}
+        End Function
+
+        ''' <summary>A Property line with no Get or Set on the line after it, and not ReadOnly or WriteOnly, has no block.</summary>
+        Private Shared Function IsAutoProperty(ByVal kw As String, ByVal mods As String, ByVal nextLine As String) As Boolean
+            Return kw.ToLower() = "property" AndAlso Not mods.Contains("readonly") AndAlso Not mods.Contains("writeonly") AndAlso Not Accessor.IsMatch(nextLine.Trim())
         End Function
 
         Friend Shared Function Around(ByVal elts As CodeElements, ByVal point As TextPoint, ByVal kind As vsCMElement) As CodeElement

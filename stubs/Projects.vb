@@ -28,7 +28,8 @@ Namespace EnvDTE
         Friend Function FindItem(ByVal file As String, Optional ByVal items As IEnumerable(Of ProjectItem) = Nothing) As ProjectItem
             For Each pi As ProjectItem In If(items, m_Projects.SelectMany(Function(p) p.ProjectItems))
                 If pi.Path = file Then Return pi
-                If pi.ProjectItems IsNot Nothing AndAlso FindItem(file, pi.ProjectItems) IsNot Nothing Then Return FindItem(file, pi.ProjectItems)
+                Dim inner As ProjectItem = If(pi.ProjectItems Is Nothing, Nothing, FindItem(file, pi.ProjectItems))
+                If inner IsNot Nothing Then Return inner
             Next
             Return Nothing
         End Function

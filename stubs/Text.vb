@@ -92,12 +92,21 @@ Namespace EnvDTE
             Return Text.Substring(s, LineEnd(s) - s)
         End Function
 
+        Friend Function Clamp(ByVal pos As Integer) As Integer
+            Return Math.Max(0, Math.Min(pos, Text.Length))
+        End Function
+
+        ''' <summary>Whether there is a blank or a tab at pos.</summary>
+        Friend Function IsBlank(ByVal pos As Integer) As Boolean
+            Return pos >= 0 AndAlso pos < Text.Length AndAlso (Text(pos) = " "c OrElse Text(pos) = vbTab)
+        End Function
+
         Friend Function Read(ByVal a As Integer, ByVal b As Integer) As String
             Return Text.Substring(Math.Min(a, b), Math.Abs(b - a)).Replace(vbLf, Eol)
         End Function
 
-        ''' <summary>Replaces the text between a and b; points after it move with the text.</summary>
-        Friend Sub Replace(ByVal a As Integer, ByVal b As Integer, ByVal newText As String)
+        ''' <summary>Replaces the text between a and b; points after it move with the text. Returns where the new text ends.</summary>
+        Friend Function Replace(ByVal a As Integer, ByVal b As Integer, ByVal newText As String) As Integer
             If a > b Then
                 Dim t As Integer = a : a = b : b = t
             End If
@@ -115,7 +124,8 @@ Namespace EnvDTE
                 End If
             Next
             If Owner IsNot Nothing Then Owner.m_Saved = False
-        End Sub
+            Return a + newText.Length
+        End Function
     End Class
 
     ''' <summary>A position in a document: 1-based line and offset; a line break is one position.</summary>
@@ -125,7 +135,7 @@ Namespace EnvDTE
 
         Friend Sub New(ByVal doc As TextDocument, ByVal pos As Integer)
             Me.Doc = doc
-            Me.Pos = Math.Max(0, Math.Min(pos, doc.Text.Length))
+            Me.Pos = doc.Clamp(pos)
             doc.Track(Me)
         End Sub
 
@@ -185,9 +195,9 @@ Namespace EnvDTE
             End Get
         End Property
 
-        Friend Shared Function PosOf(ByVal PointOrCount As Object, ByVal from As Integer) As Integer
-            If TypeOf PointOrCount Is TextPoint Then Return CType(PointOrCount, TextPoint).Pos
-            Return from + CInt(PointOrCount)
+        ''' <summary>The point given, or the position that many characters on, kept within the text.</summary>
+        Friend Function PosOf(ByVal PointOrCount As Object) As Integer
+            Return Doc.Clamp(If(TypeOf PointOrCount Is TextPoint, CType(PointOrCount, TextPoint).Pos, Pos + CInt(PointOrCount)))
         End Function
     End Class
 
@@ -208,7 +218,7 @@ Namespace EnvDTE
         End Sub
 
         Friend Sub MoveTo(ByVal p As Integer)
-            Pos = Math.Max(0, Math.Min(p, Doc.Text.Length))
+            Pos = Doc.Clamp(p)
         End Sub
 
         Friend Sub MoveLines(ByVal count As Integer)
@@ -251,27 +261,24 @@ Namespace EnvDTE
         End Sub
 
         Public Function GetText(ByVal PointOrCount As Object) As String
-            Dim p As Integer = Math.Max(0, Math.Min(PosOf(PointOrCount, Pos), Doc.Text.Length))
-            Return Doc.Read(Pos, p)
+            Return Doc.Read(Pos, PosOf(PointOrCount))
         End Function
 
         Public Sub Insert(ByVal Text As String)
-            Dim p As Integer = Pos
-            Doc.Replace(p, p, Text)
-            Pos = p + Text.Replace(vbCrLf, vbLf).Length
+            Pos = Doc.Replace(Pos, Pos, Text)
         End Sub
 
         Public Sub Delete(ByVal PointOrCount As Object)
-            Doc.Replace(Pos, Math.Max(0, Math.Min(PosOf(PointOrCount, Pos), Doc.Text.Length)), "")
+            Doc.Replace(Pos, PosOf(PointOrCount), "")
         End Sub
 
         ''' <summary>Removes the blanks and tabs on both sides of the point on its line.</summary>
         Public Sub DeleteWhitespace(Optional ByVal Direction As Integer = 0)
             Dim a As Integer = Pos, b As Integer = Pos
-            While a > 0 AndAlso (Doc.Text(a - 1) = " "c OrElse Doc.Text(a - 1) = vbTab)
+            While Doc.IsBlank(a - 1)
                 a -= 1
             End While
-            While b < Doc.Text.Length AndAlso (Doc.Text(b) = " "c OrElse Doc.Text(b) = vbTab)
+            While Doc.IsBlank(b)
                 b += 1
             End While
             Doc.Replace(a, b, "")
@@ -283,7 +290,7 @@ Namespace EnvDTE
         End Sub
 
         Public Sub OutlineSection(ByVal PointOrCount As Object)
-            Doc.Collapsed.Add({CreateEditPoint(), New EditPoint(Doc, PosOf(PointOrCount, Pos))})
+            Doc.Collapsed.Add({CreateEditPoint(), New EditPoint(Doc, PosOf(PointOrCount))})
         End Sub
     End Class
 
@@ -362,9 +369,8 @@ Namespace EnvDTE
 
         ''' <summary>Replaces the selection with the text and puts the caret after it.</summary>
         Public Sub Insert(ByVal Text As String, Optional ByVal Flags As Integer = 1)
-            Dim a As Integer = TopPoint.Pos
-            m_Doc.Replace(a, BottomPoint.Pos, Text)
-            Select2(a + Text.Replace(vbCrLf, vbLf).Length, a + Text.Replace(vbCrLf, vbLf).Length)
+            Dim e As Integer = m_Doc.Replace(TopPoint.Pos, BottomPoint.Pos, Text)
+            Select2(e, e)
         End Sub
 
         Public Sub Delete(Optional ByVal Count As Integer = 1)
@@ -408,7 +414,7 @@ Namespace EnvDTE
         Public Sub StartOfLine(Optional ByVal Where As vsStartOfLineOptions = vsStartOfLineOptions.vsStartOfLineOptionsFirstColumn, Optional ByVal Extend As Boolean = False)
             m_Active.StartOfLine()
             If Where = vsStartOfLineOptions.vsStartOfLineOptionsFirstText Then
-                While m_Active.Pos < m_Doc.Text.Length AndAlso (m_Doc.Text(m_Active.Pos) = " "c OrElse m_Doc.Text(m_Active.Pos) = vbTab)
+                While m_Doc.IsBlank(m_Active.Pos)
                     m_Active.Pos += 1
                 End While
             End If
@@ -459,13 +465,13 @@ Namespace EnvDTE
 
         ''' <summary>Re-indents the selected lines by their VB block depth, 4 blanks a level.</summary>
         Public Sub SmartFormat()
-            Dim depth As Integer = 0
-            Dim last As Integer = BottomPoint.Line - If(BottomPoint.LineCharOffset = 1 AndAlso BottomPoint.Line > TopPoint.Line, 1, 0)
+            Dim depth As Integer = 0, top As Integer = TopPoint.Line
+            Dim last As Integer = BottomPoint.Line - If(BottomPoint.LineCharOffset = 1 AndAlso BottomPoint.Line > top, 1, 0)
             For line As Integer = 1 To last
                 Dim s As String = m_Doc.LineText(line).Trim()
                 Dim move As Integer() = FileCodeModel.BlockMove(s, If(line < m_Doc.LineCount, m_Doc.LineText(line + 1), ""))
                 Dim own As Integer = Math.Max(0, depth + move(0))
-                If line >= TopPoint.Line AndAlso s <> "" Then
+                If line >= top AndAlso s <> "" Then
                     Dim a As Integer = m_Doc.LineStart(line)
                     Dim indent As Integer = m_Doc.LineText(line).Length - m_Doc.LineText(line).TrimStart().Length
                     m_Doc.Replace(a, a + indent, New String(" "c, 4 * own))
