@@ -52,7 +52,7 @@ Public Module MakeAddin
         strProjName = InputBox("Enter the name of the Macro Project to create an Add-in out of", "")
         ' An empty name selects the first project of the Macros IDE solution.
         If Len(strProjName) = 0 Then
-            objProjectSrc = _ApplicationObjects.DTE.MacrosIDE.Solution().Projects.Item(1).Object()
+            objProjectSrc = _ApplicationObjects.DTE.MacrosIDE.Solution().Projects.Item(1)
         Else
             ' If several projects share the name, the last match wins. No match leaves
             ' objProjectSrc as Nothing, which the next check reports.
@@ -288,8 +288,8 @@ Public Module MakeAddin
         Dim StartPoint As EditPoint
         Dim strParameterDef As String
 
-        ' Only Private is rejected, so every other access level passes this check.
-        If objCodeFunction.Access = vsCMAccess.vsCMAccessPrivate Then Return False
+        ' Private and Protected are rejected, since the generated Exec cannot call either.
+        If objCodeFunction.Access = vsCMAccess.vsCMAccessPrivate Or objCodeFunction.Access = vsCMAccess.vsCMAccessProtected Then Return False
         ' A function with no parameters is always callable.
         If objCodeFunction.Parameters.Count = 0 Then Return True
 

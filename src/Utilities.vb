@@ -5,7 +5,11 @@ Public Module Utilities
 
     Public Sub SaveView()
         Dim rtn_value As String = InputBox("Enter the name you want to save as:", "Save window layout")
-        DTE.WindowConfigurations.Add(rtn_value)
+        If rtn_value = "" Then
+            MsgBox("Empty string, enter a window layout name")
+        Else
+            DTE.WindowConfigurations.Add(rtn_value)
+        End If
     End Sub
 
     Public Sub LoadView()
@@ -280,7 +284,7 @@ Public Module Utilities
                     Dim elt1 As CodeElement
                     For Each elt1 In plst
                         Dim parm As CodeParameter = elt1
-                        ed.Insert("<param name=" & parm.Name & "></param>")
+                        ed.Insert("<param name=""" & parm.Name & """></param>")
                         ed.Insert(vbCrLf)
                         ed.Insert(vbTab + commentstart)
                     Next

@@ -100,8 +100,10 @@ Public Module VSDebugger
             ' Get the breakpoint object from the last one hit.
             bp = DTE.Debugger.BreakpointLastHit
             ' The tag is read from the parent breakpoint, while only the bound breakpoint that was
-            ' hit is disabled below.
-            If bp.Parent.Tag = "SetByMacro" Then
+            ' hit is disabled below. A break for an exception or a manual break has no breakpoint.
+            If bp Is Nothing Then
+                MsgBox("No breakpoint was hit")
+            ElseIf bp.Parent.Tag = "SetByMacro" Then
                 MsgBox("Hit tagged breakpoint")
                 ' Turn off the breakpoint so it won't be hit the next 
                 ' time.

@@ -566,192 +566,196 @@ Public Module VSEditor
 
         DTE.UndoContext.Open("Fill Comment Paragraph")
 
-        ' check to see if the fill column has been set, and initialize if not.
+        ' Closing in Finally keeps the undo context from staying open when the prompt or an edit fails.
+        Try
+            ' check to see if the fill column has been set, and initialize if not.
 
-        If DTE.Globals.VariableExists("FillColumn") = False Then SetFillColumn()
+            If DTE.Globals.VariableExists("FillColumn") = False Then SetFillColumn()
 
-        ' The value lives in DTE.Globals between runs, so SetFillColumn prompts only while the
-        ' variable does not exist.
-        FillColumn = DTE.Globals.VariableValue("FillColumn")
+            ' The value lives in DTE.Globals between runs, so SetFillColumn prompts only while the
+            ' variable does not exist.
+            FillColumn = DTE.Globals.VariableValue("FillColumn")
 
-        ' need to change the above to be instanced, but not possible without programatic
-        ' access to the edit menu.
+            ' need to change the above to be instanced, but not possible without programatic
+            ' access to the edit menu.
 
-        Dim Doc As EnvDTE.TextDocument = DTE.ActiveDocument.Object("TextDocument")
-        Dim sel As TextSelection = DTE.ActiveDocument.Selection
-        Dim EP As EditPoint = sel.ActivePoint.CreateEditPoint()
+            Dim Doc As EnvDTE.TextDocument = DTE.ActiveDocument.Object("TextDocument")
+            Dim sel As TextSelection = DTE.ActiveDocument.Selection
+            Dim EP As EditPoint = sel.ActivePoint.CreateEditPoint()
 
-        ' What is the prefix of the comment line we are on?
-        ' I.E.
-        '   for // style comments it is whitechars followed by the next non-whitechar character
-        '   for /* or */ style comment it is the first non-blank character of first two 
-        '   lines followed by one blank.
+            ' What is the prefix of the comment line we are on?
+            ' I.E.
+            '   for // style comments it is whitechars followed by the next non-whitechar character
+            '   for /* or */ style comment it is the first non-blank character of first two 
+            '   lines followed by one blank.
 
-        Dim CommentLinePrefix As String = GetCommentLinePrefix(EP)
+            Dim CommentLinePrefix As String = GetCommentLinePrefix(EP)
 
-        ' now move to the first line of the paragraph and then down to first
-        ' non-blank comment line.
+            ' now move to the first line of the paragraph and then down to first
+            ' non-blank comment line.
 
-        Do While EP.Line > 1
+            Do While EP.Line > 1
 
-            'This code moves EP up to the start of the first non-empty comment line.
-            'if EP is on the first line of the file, then drop through and ignore.
+                'This code moves EP up to the start of the first non-empty comment line.
+                'if EP is on the first line of the file, then drop through and ignore.
 
-            EP.LineUp()
-            If Not (IsOnNonEmptyCommentLine(EP, CommentLinePrefix)) Then
-                'beginning of first nonblank comment line found.
-                EP.LineDown()
-                Exit Do
-
-            End If
-        Loop
-
-        ' at this point, EP is on first non-empty comment line in the paragraph 
-        ' at the end of the line delete whitespace then enter reformatting loop
-        ' keep doing so till no more to change (if EndPart line).
-
-        ' in theory, if we enter paragraph at start of a NON AND that line
-        ' is shorter than FillColumn, then this whole thing is a structured no-op.
-
-
-        Do While IsOnNonEmptyCommentLine(EP, CommentLinePrefix)
-
-            EP.EndOfLine()
-            EP.DeleteWhitespace()
-
-            If EP.DisplayColumn > FillColumn Then
-
-                ' See if the text before the fill column can be left alone, otherwise
-                ' break the current line
-                Do While EP.DisplayColumn > FillColumn
-                    ' Stops at the start of the first word that begins at or before FillColumn.
-                    ' With FillColumn 10, "// aaa bbbbbbbb ccc" stops before "bbbbbbbb", so the
-                    ' word crossing the limit is moved down.
-                    MoveWordLeft(EP)
-                Loop
-
-                ' Reaching the prefix means no break point exists before the limit. A break then
-                ' goes after the first word, unless it is the only word on the line.
-                If EP.LineCharOffset <= CommentLinePrefix.Length + 1 Then
-                    'in this case, EP.LineCharOffset = CommentLinePrefix.length + 1 which
-                    'implies that there is only one word on the current line and so can do nothing with it.
-
-                    ' the line needs to be broken, need to find the
-                    ' character position before the prefix to insert before.
-
-                    EP.MoveToLineAndOffset(EP.Line(), CommentLinePrefix.Length + 1)
-
-                    ' EP now points to start of first word on comment line.
-                    ' For efficiency reasons, figure if there are two words on the current line, if there are then don't 
-                    ' bother with any of the loop below and just insert a new line at
-                    ' CommentPrefix and be done with it.
-
-                    MoveWordRight(EP)
-                    ' MoveWordRight stops at offset LineLength + 1 after the last word, so
-                    ' equality here means the line holds one word and is left unbroken.
-                    If EP.LineCharOffset = EP.LineLength + 1 Then
-                        EP.LineDown()
-                        GoTo LineDone
-                    End If
+                EP.LineUp()
+                If Not (IsOnNonEmptyCommentLine(EP, CommentLinePrefix)) Then
+                    'beginning of first nonblank comment line found.
+                    EP.LineDown()
+                    Exit Do
 
                 End If
+            Loop
 
-                'OK, time to do it. just put in cr lf and comment prefix
+            ' at this point, EP is on first non-empty comment line in the paragraph 
+            ' at the end of the line delete whitespace then enter reformatting loop
+            ' keep doing so till no more to change (if EndPart line).
 
-                EP.Insert(vbCrLf & CommentLinePrefix)
+            ' in theory, if we enter paragraph at start of a NON AND that line
+            ' is shorter than FillColumn, then this whole thing is a structured no-op.
+
+
+            Do While IsOnNonEmptyCommentLine(EP, CommentLinePrefix)
+
+                EP.EndOfLine()
+                EP.DeleteWhitespace()
+
+                If EP.DisplayColumn > FillColumn Then
+
+                    ' See if the text before the fill column can be left alone, otherwise
+                    ' break the current line
+                    Do While EP.DisplayColumn > FillColumn
+                        ' Stops at the start of the first word that begins at or before FillColumn.
+                        ' With FillColumn 10, "// aaa bbbbbbbb ccc" stops before "bbbbbbbb", so the
+                        ' word crossing the limit is moved down.
+                        MoveWordLeft(EP)
+                    Loop
+
+                    ' Reaching the prefix means no break point exists before the limit. A break then
+                    ' goes after the first word, unless it is the only word on the line.
+                    If EP.LineCharOffset <= CommentLinePrefix.Length + 1 Then
+                        'in this case, EP.LineCharOffset = CommentLinePrefix.length + 1 which
+                        'implies that there is only one word on the current line and so can do nothing with it.
+
+                        ' the line needs to be broken, need to find the
+                        ' character position before the prefix to insert before.
+
+                        EP.MoveToLineAndOffset(EP.Line(), CommentLinePrefix.Length + 1)
+
+                        ' EP now points to start of first word on comment line.
+                        ' For efficiency reasons, figure if there are two words on the current line, if there are then don't 
+                        ' bother with any of the loop below and just insert a new line at
+                        ' CommentPrefix and be done with it.
+
+                        MoveWordRight(EP)
+                        ' MoveWordRight stops at offset LineLength + 1 after the last word, so
+                        ' equality here means the line holds one word and is left unbroken.
+                        If EP.LineCharOffset = EP.LineLength + 1 Then
+                            EP.LineDown()
+                            GoTo LineDone
+                        End If
+
+                    End If
+
+                    'OK, time to do it. just put in cr lf and comment prefix
+
+                    EP.Insert(vbCrLf & CommentLinePrefix)
 ' The outer loop reruns the length check, so a carried-over part that is still too long is broken
 ' again.
 LineDone:
 
-            Else
+                Else
 
-                ' FillColumn2 is the room left on this line. With FillColumn 80 and the trimmed
-                ' line ending at display column 61, 19 columns can take words from the next line.
-                FillColumn2 = FillColumn - EP.DisplayColumn
+                    ' FillColumn2 is the room left on this line. With FillColumn 80 and the trimmed
+                    ' line ending at display column 61, 19 columns can take words from the next line.
+                    FillColumn2 = FillColumn - EP.DisplayColumn
 
-                EP.LineDown()
+                    EP.LineDown()
 
-                If IsOnNonEmptyCommentLine(EP, CommentLinePrefix) Then
-
-                    EP.StartOfLine()
-                    EP.CharRight(CommentLinePrefix.Length)
-
-                    ' if we get here we need to pull some material up to the current
-                    ' line.
-
-                    Dim SaveOffset As Long
-                    Dim SaveColumn As Long
-                    Dim StartOffset2 As Long
-                    Dim LocalString As String
-
-                    SaveOffset = EP.LineCharOffset()
-                    SaveColumn = EP.DisplayColumn()
-
-
-                    ' move to the end of the next word here.
-                    'this is complicated because of the hack in the loop below
-                    'to handle the danged ( case
-                    StartOffset2 = SaveOffset
-                    Dim StartLine2 As Long = EP.Line
-                    ' EP advances a word at a time while its distance from the text start fits in
-                    ' FillColumn2 and it stays on the same line; StartOffset2 ends as the start of
-                    ' the last word reached within that room.
-                    Do While ((EP.DisplayColumn() - SaveColumn <= FillColumn2) And _
-                                (StartLine2 = EP.Line()))
-                        StartOffset2 = EP.LineCharOffset()
-                        MoveWordRight(EP)
-                    Loop
-
-                    ' if need to pull up from next (or more) line then do this here.
-                    If StartLine2 < EP.Line Then
-
-                        EP.LineUp(EP.Line() - StartLine2)     ' go back up to current line
-                        EP.StartOfLine()
-                        EP.CharRight(SaveOffset - 1)
-
-
-
-                        LocalString = EP.GetText(EP.LineLength() - (SaveOffset - 1))
+                    If IsOnNonEmptyCommentLine(EP, CommentLinePrefix) Then
 
                         EP.StartOfLine()
-                        ' The extra character also removes the line break, so the emptied line
-                        ' disappears and EP lands on the following line; LineUp then returns to
-                        ' the line being filled.
-                        EP.Delete(EP.LineLength() + 1)
+                        EP.CharRight(CommentLinePrefix.Length)
 
-                        EP.LineUp()
-                        EP.EndOfLine()
-                        EP.Insert(" " & LocalString)
+                        ' if we get here we need to pull some material up to the current
+                        ' line.
 
-                    ElseIf StartOffset2 > SaveOffset Then
+                        Dim SaveOffset As Long
+                        Dim SaveColumn As Long
+                        Dim StartOffset2 As Long
+                        Dim LocalString As String
 
-                        ' I still don't understand why the line below works. Why are we
-                        ' CharLeft'ing twice as far as we want to, but it almost always works..
-                        EP.CharLeft(EP.LineCharOffset - StartOffset2)
+                        SaveOffset = EP.LineCharOffset()
+                        SaveColumn = EP.DisplayColumn()
 
-                        ' The count SaveOffset - StartOffset2 is negative, so with EP at
-                        ' StartOffset2 this reads the words to its left back to SaveOffset, and
-                        ' Delete with the same count removes that span.
-                        LocalString = EP.GetText(SaveOffset - StartOffset2)
-                        LocalString = LocalString.Trim()
-                        EP.Delete(SaveOffset - StartOffset2)
 
-                        EP.LineUp()
-                        EP.EndOfLine()
-                        EP.Insert(" " & LocalString)
-                        EP.LineDown()
+                        ' move to the end of the next word here.
+                        'this is complicated because of the hack in the loop below
+                        'to handle the danged ( case
+                        StartOffset2 = SaveOffset
+                        Dim StartLine2 As Long = EP.Line
+                        ' EP advances a word at a time while its distance from the text start fits in
+                        ' FillColumn2 and it stays on the same line; StartOffset2 ends as the start of
+                        ' the last word reached within that room.
+                        Do While ((EP.DisplayColumn() - SaveColumn <= FillColumn2) And _
+                                    (StartLine2 = EP.Line()))
+                            StartOffset2 = EP.LineCharOffset()
+                            MoveWordRight(EP)
+                        Loop
 
-                    Else
-                        'in this case, you are trying to move a partial word to the line above
-                        EP.LineDown()
+                        ' if need to pull up from next (or more) line then do this here.
+                        If StartLine2 < EP.Line Then
+
+                            EP.LineUp(EP.Line() - StartLine2)     ' go back up to current line
+                            EP.StartOfLine()
+                            EP.CharRight(SaveOffset - 1)
+
+
+
+                            LocalString = EP.GetText(EP.LineLength() - (SaveOffset - 1))
+
+                            EP.StartOfLine()
+                            ' The extra character also removes the line break, so the emptied line
+                            ' disappears and EP lands on the following line; LineUp then returns to
+                            ' the line being filled.
+                            EP.Delete(EP.LineLength() + 1)
+
+                            EP.LineUp()
+                            EP.EndOfLine()
+                            EP.Insert(" " & LocalString)
+
+                        ElseIf StartOffset2 > SaveOffset Then
+
+                            ' I still don't understand why the line below works. Why are we
+                            ' CharLeft'ing twice as far as we want to, but it almost always works..
+                            EP.CharLeft(EP.LineCharOffset - StartOffset2)
+
+                            ' The count SaveOffset - StartOffset2 is negative, so with EP at
+                            ' StartOffset2 this reads the words to its left back to SaveOffset, and
+                            ' Delete with the same count removes that span.
+                            LocalString = EP.GetText(SaveOffset - StartOffset2)
+                            LocalString = LocalString.Trim()
+                            EP.Delete(SaveOffset - StartOffset2)
+
+                            EP.LineUp()
+                            EP.EndOfLine()
+                            EP.Insert(" " & LocalString)
+                            EP.LineDown()
+
+                        Else
+                            'in this case, you are trying to move a partial word to the line above
+                            EP.LineDown()
+                        End If
+
                     End If
-
                 End If
-            End If
 
-        Loop
+            Loop
 
-        DTE.UndoContext.Close()
+        Finally
+            DTE.UndoContext.Close()
+        End Try
 
 
     End Sub

@@ -11,7 +11,7 @@ Public Class CodeModelTests
         Dim ide As New Ide("A.vb", Source)
         ide.Run("Macros.Samples.Utilities.InsertDocComments")
         Assert.Equal(Lines("Namespace N", "    Public Class C", vbTab & "''' <summary>", vbTab & "''' Summary of A.", vbTab & "''' </summary>",
-            vbTab & "''' <param name=x></param>", vbTab & "''' <param name=s></param>", vbTab & "''' ") & Source.Substring(Source.IndexOf("        Public Sub A")).Replace(
+            vbTab & "''' <param name=""x""></param>", vbTab & "''' <param name=""s""></param>", vbTab & "''' ") & Source.Substring(Source.IndexOf("        Public Sub A")).Replace(
             "        Function B", vbTab & "''' <summary>" & vbLf & vbTab & "''' Summary of B." & vbLf & vbTab & "''' </summary>" & vbLf & vbTab & "''' " & vbLf & "        Function B"), ide.Text)
         ide.Host.DTE.UndoContext.Open("closed again")
     End Sub

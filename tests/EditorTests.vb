@@ -135,8 +135,9 @@ Public Class EditorTests
     <Fact>
     Public Sub FillCommentParagraphBreaksAndJoinsAtTheFillColumn()
         Dim ide As New Ide("A.cs", Lines("x;", "// aaa bbb ccc ddd eee", "// fff", "// ggg", "", "/* hhh iii jjj kkk", " * lll", " */"))
-        ide.Run("Macros.Samples.VSEditor.SetFillColumn 14")
         ide.Run("Edit.GoTo 2")
+        Assert.Contains("[error]", ide.Run("Macros.Samples.VSEditor.FillCommentParagraph", "wide"))
+        ide.Run("Macros.Samples.VSEditor.SetFillColumn 14")
         ide.Run("Macros.Samples.VSEditor.FillCommentParagraph")
         ide.Run("Edit.GoTo 7")
         ide.Run("Macros.Samples.VSEditor.FillCommentParagraph")
