@@ -33,7 +33,7 @@ Public Module MakeAddin
             prjMacro = _ApplicationObjects.DTE.ActiveSolutionProjects(0)
             pi2 = prjMacro.ProjectItems.Item("Connect.vb")
             cmp = pi2.FileCodeModel.CodeElements.Item("Connect")
-            res = CType(cmp, Global.EnvDTE.CodeType).Members
+            res = CType(cmp, EnvDTE.CodeType).Members
             mthExec = res.Item("Exec")
             mthQueryStatus = res.Item("QueryStatus")
             mthOnConnection = res.Item("OnConnection")
