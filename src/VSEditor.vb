@@ -15,9 +15,8 @@ Public Module VSEditor
         'This example adds a comment character to the start of each line currently in the selection.
 
         Dim sel As TextSelection = DTE.ActiveDocument.Selection
-        Dim EndEP As EditPoint = sel.TopPoint.CreateEditPoint()
-        ' Despite the names, the loop runs from the top point toward the bottom point.
-        Dim StartPoint As TextPoint = sel.BottomPoint
+        Dim EP As EditPoint = sel.TopPoint.CreateEditPoint()
+        Dim BottomPoint As TextPoint = sel.BottomPoint
         Dim CommentChar As String = LineOrientedCommentStart(Nothing)
 
         'Example of using the UndoContext to group a complex set of edit operations so
@@ -27,12 +26,12 @@ Public Module VSEditor
         ' Closing in Finally keeps the undo context from staying open when an edit fails.
         Try
             ' A bottom point at column 1 is not passed, so that line is left uncommented.
-            Do While EndEP.LessThan(StartPoint)
-                EndEP.Insert(CommentChar)
-                EndEP.LineDown()
+            Do While EP.LessThan(BottomPoint)
+                EP.Insert(CommentChar)
+                EP.LineDown()
                 ' Later lines get the comment at column 1; only the first insert uses the
                 ' selection's own top position.
-                EndEP.StartOfLine()
+                EP.StartOfLine()
             Loop
         Finally
             DTE.UndoContext.Close()
@@ -423,10 +422,10 @@ Public Module VSEditor
             Dim EndOffset(NumLines) As Long
             Dim EndColumn(NumLines) As Long
 
-            Dim MaxEndCol As Long
+            Dim MaxEndLine As Long
             ' in the loop to be done for each CurrentWord.
             I = 0
-            MaxEndCol = -1
+            MaxEndLine = -1
 
             ' start at the beginning of each line in the selection
             CurrentEP.MoveToLineAndOffset(sel.TopPoint.Line, 1)
@@ -465,9 +464,9 @@ Public Module VSEditor
                     End If
                     EndOffset(I) = CurrentEP.LineCharOffset
                     EndColumn(I) = CurrentEP.DisplayColumn
-                    ' MaxEndCol holds the index of the line with the largest EndColumn, not a
-                    ' column; -1 means none yet.
-                    If (MaxEndCol = -1) OrElse (EndColumn(MaxEndCol) < EndColumn(I)) Then MaxEndCol = I
+                    ' MaxEndLine holds the index of the line with the largest EndColumn; -1 means
+                    ' none yet.
+                    If (MaxEndLine = -1) OrElse (EndColumn(MaxEndLine) < EndColumn(I)) Then MaxEndLine = I
 
                 End If
 
@@ -484,7 +483,7 @@ Public Module VSEditor
             For I = 0 To NumLines - 1
                 If StartColumn(I) <> -1 Then
                     MovedWords = True
-                    If (StartColumn(I) <> EndColumn(MaxEndCol)) Then
+                    If (StartColumn(I) <> EndColumn(MaxEndLine)) Then
                         ' if the word is already lined up then nothing to do.
                         ' pad the words out to the end of the longest one.
                         FinishedFlag = True
@@ -493,7 +492,7 @@ Public Module VSEditor
                         CurrentEP.DeleteWhitespace()
                         ' DeleteWhitespace clears the gap before the word, and PadToColumn refills
                         ' it up to the widest end column.
-                        CurrentEP.PadToColumn(EndColumn(MaxEndCol))
+                        CurrentEP.PadToColumn(EndColumn(MaxEndLine))
                     End If
                 End If
             Next
