@@ -51,17 +51,17 @@ Public Class Ide
         Try
             Dim t As New Threading.Thread(
                 Sub()
-                    Dim next1 As Integer = 0
+                    Dim nextAnswer As Integer = 0
                     Dim timer As New Timer() With {.Interval = 300}
                     AddHandler timer.Tick,
                         Sub()
                             Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
-                            If f Is Nothing OrElse next1 >= answers.Length Then Return
+                            If f Is Nothing OrElse nextAnswer >= answers.Length Then Return
                             Dim all As IEnumerable(Of Control) = Controls(f)
                             Dim box As Reflection.FieldInfo = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                             out.WriteLine("[dialog] " & f.Text & ": " & If(box Is Nothing, String.Join(" ", all.OfType(Of Label).Select(Function(c) c.Text)), box.GetValue(f)))
-                            Dim answer As String = answers(next1)
-                            next1 += 1
+                            Dim answer As String = answers(nextAnswer)
+                            nextAnswer += 1
                             If answer.StartsWith("[") Then
                                 CType(all.First(Function(c) TypeOf c Is Button AndAlso c.Text.Replace("&", "") = answer.Trim("["c, "]"c)), Button).PerformClick()
                             Else
